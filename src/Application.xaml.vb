@@ -47,7 +47,7 @@ Partial Public Class Application
         report.AppendLine()
         ' The application folder is tried first and the temp folder second; the first append
         ' that succeeds decides the returned path.
-        For Each dir In New String() {AppContext.BaseDirectory, Path.GetTempPath()}
+        For Each dir As String In New String() {AppContext.BaseDirectory, Path.GetTempPath()}
             Try
                 Dim logFile As String = Path.Combine(dir, "crash.log")
                 File.AppendAllText(logFile, report.ToString())

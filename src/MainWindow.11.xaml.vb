@@ -5,7 +5,6 @@ Imports System.Text
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media.Animation
-Imports System.Windows.Shapes
 Imports System.Windows.Threading
 Imports Microsoft.Win32
 

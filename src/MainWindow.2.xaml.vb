@@ -19,7 +19,7 @@ Partial Public Class MainWindow
     Inherits Window
 
 
-    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
+    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' check for another instance for this program
         objMutex = New System.Threading.Mutex(False, "EPD2HexCompress")
         ' WaitOne(0) returns at once instead of blocking. The mutex stays in the field so the name

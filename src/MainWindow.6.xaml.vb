@@ -92,7 +92,7 @@ Partial Public Class MainWindow
     End Function
 
     Private Shared Sub SelectChoice(box As ComboBox, value As String)
-        For i = 0 To box.Items.Count - 1
+        For i As Integer = 0 To box.Items.Count - 1
             Dim item = TryCast(box.Items(i), ComboBoxItem)
             Dim text As String = If(item Is Nothing, box.Items(i).ToString(), CStr(item.Content))
             ' Matching ignores case and stops at the first hit. If nothing matches, the current

@@ -449,11 +449,4 @@ Partial Public Class MainWindow
         dialog.ShowDialog()
     End Sub
 
-    Friend WithEvents Lbl_Input As Label
-    Friend WithEvents TextBoxInput As TextBox
-    Friend WithEvents Bt_Picture As Button
-    Friend WithEvents Lbl_Output As Label
-    Friend WithEvents TextBoxOutput As TextBox
-    Friend WithEvents Bt_Preview As Button
-
 End Class
