@@ -2,7 +2,51 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
 #Region "Context Switching"
+    ' Void-and-cluster working state: the dots placed so far and the energy their kernel spreads
+    ' over the tile, which repeats on both axes.
+    Private Class DitherState
+        Public Kernel As List(Of Tuple(Of Integer, Integer, Double))
+        Public ErrorGrid As Double(,)
+        Public Occupied As Boolean(,)
 
+        Public Sub SpreadError(x As Integer, y As Integer, amount As Double)
+            Dim width As Integer = ErrorGrid.GetLength(0)
+            Dim height As Integer = ErrorGrid.GetLength(1)
+            For Each tap In Kernel
+                ' Adding the size before Mod wraps -1 to the last cell; offsets stay within one
+                ' tile, so one addition is enough.
+                ErrorGrid((x + tap.Item1 + width) Mod width, (y + tap.Item2 + height) Mod height) += amount * tap.Item3
+            Next
+        End Sub
+
+        ' The tightest cluster: the occupied cell with the highest energy.
+        Public Function FindMaxOccupied() As Tuple(Of Integer, Integer)
+            Return FindExtreme(True)
+        End Function
+
+        ' The largest void: the free cell with the lowest energy.
+        Public Function FindMinFree() As Tuple(Of Integer, Integer)
+            Return FindExtreme(False)
+        End Function
+
+        Private Function FindExtreme(wantOccupied As Boolean) As Tuple(Of Integer, Integer)
+            Dim best As Tuple(Of Integer, Integer) = Nothing
+            Dim bestEnergy As Double
+            ' Row by row, and only a strictly better energy replaces the best, so a tie goes to
+            ' the first cell in scan order and the result is the same on every run.
+            For y As Integer = 0 To Occupied.GetLength(1) - 1
+                For x As Integer = 0 To Occupied.GetLength(0) - 1
+                    If Occupied(x, y) <> wantOccupied Then Continue For
+                    Dim energy As Double = ErrorGrid(x, y)
+                    If best Is Nothing OrElse If(wantOccupied, energy > bestEnergy, energy < bestEnergy) Then
+                        best = Tuple.Create(x, y)
+                        bestEnergy = energy
+                    End If
+                Next
+            Next
+            Return best
+        End Function
+    End Class
 #End Region
 
 #Region "Ordered Dither Methods"
@@ -87,6 +131,10 @@ Partial Public Class MainWindow
         Next
 
         Dim result As Integer(,) = New Integer(31, 31) {}
+        ' The relaxed seed pattern is kept so the fill phase starts from it again instead of from
+        ' an empty tile, where it would rank the seed cells a second time.
+        Dim seedPattern = CType(state.Occupied.Clone(), Boolean(,))
+        Dim seedEnergy = CType(state.ErrorGrid.Clone(), Double(,))
 
         ' Rank the seeds from the top down by removing the tightest clusters
         Dim rankDown As Integer = 1023
@@ -99,6 +147,8 @@ Partial Public Class MainWindow
             spread(pt.Item1, pt.Item2, -1.0)
             rankDown -= 1
         Next
+        state.Occupied = seedPattern
+        state.ErrorGrid = seedEnergy
 
         ' Rank the remaining entries from the bottom up by filling the largest voids
         Dim rankUp As Integer = 0
