@@ -63,6 +63,23 @@ Partial Public Class MainWindow
 
         CB_Dither_Type.SelectedIndex = 0
 
+        ' Display sizes read "W × H" with the multiplication sign, which DisplaySizeChanged splits
+        ' on.
+        For Each choices In {
+            Tuple.Create(CB_SizingMode, {"Fit", "Fill / crop", "Stretch", "Original size"}),
+            Tuple.Create(CB_ResizeMethod, {"Nearest neighbour", "Bilinear", "Bicubic", "Lanczos", "Area"}),
+            Tuple.Create(CB_DisplaySize, {"Custom", "200 × 200", "250 × 122", "296 × 128", "400 × 300", "600 × 448", "640 × 384", "800 × 480"}),
+            Tuple.Create(CB_PanelProfile, {"Generic BW", "Generic BWR", "Generic BWY", "Custom"}),
+            Tuple.Create(CB_DitherPlanes, {"Both planes", "Black / white only", "Accent only"}),
+            Tuple.Create(CB_RemoveIsolatedPixels, {"Off", "Light", "Medium", "Strong"}),
+            Tuple.Create(CB_CleanupTarget, {"All colors", "Black / white", "Accent only"}),
+            Tuple.Create(CB_ImagePreset, {"Custom", "Photograph", "Portrait", "Text", "Line Art", "Pixel Art"})}
+            For Each item In choices.Item2
+                choices.Item1.Items.Add(item)
+            Next
+            choices.Item1.SelectedIndex = 0
+        Next
+
         InitializeDefaultProcessingSequence()
 
         CBox_Auto_Levels.IsChecked = True
