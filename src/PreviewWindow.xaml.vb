@@ -139,7 +139,7 @@ Partial Public Class PreviewWindow
 
     Private Sub OrientationClick(sender As Object, e As RoutedEventArgs) Handles Bt_90CCW.Click, Bt_180.Click, Bt_90CW.Click, Bt_FlipHorizontal.Click, Bt_FlipVertical.Click, Bt_Transpose.Click
         ' The window does not change the image itself. The host gets the button's Tag text, such
-        ' as "RotateCW", and is expected to send back a new bitmap.
+        ' as "90" for a clockwise quarter turn, and is expected to send back a new bitmap.
         RaiseEvent OrientationRequested(CStr(CType(sender, Button).Tag))
     End Sub
 
