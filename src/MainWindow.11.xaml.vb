@@ -83,7 +83,7 @@ Partial Public Class MainWindow
 
             ' Each BMP row is padded to a multiple of 4 bytes at 2 bytes per pixel. For example,
             ' width 5 gives 10 bytes, padded to 12.
-            Dim rowStride = ((imageWidth * 2) + 3) \ 4 * 4
+            Dim rowStride = ((imageWidth * 2 + 3) \ 4) * 4
             Dim pixelDataSize = rowStride * imageHeight
             ' The header is 66 bytes: a 14-byte file header, a 40-byte info header and three
             ' 4-byte colour masks.
