@@ -422,7 +422,7 @@ Partial Public Class MainWindow
                 PreviewRyMask(pixelIdx) = outR = 1
 
                 ' Calculate instantaneous pixel brightness
-                Dim currSum As Integer = ClampByte(CInt(DiffR(pixelIdx))) + ClampByte(CInt(DiffG(pixelIdx))) + ClampByte(CInt(DiffB(pixelIdx)))
+                Dim currSum As Integer = CInt(ClampByte(CInt(DiffR(pixelIdx)))) + CInt(ClampByte(CInt(DiffG(pixelIdx)))) + CInt(ClampByte(CInt(DiffB(pixelIdx))))
 
                 ' Dynamically pull the matching coupling weights for this value
                 Dim taps = GetOstromoukhovTaps(currSum)
