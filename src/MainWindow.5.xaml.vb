@@ -466,7 +466,7 @@ Partial Public Class MainWindow
         Chain.Add("format=rgba")
         ' Blends each pixel over the background colour by its alpha and then makes it opaque.
         ' Commas are escaped because a bare comma would split the filter chain.
-        Chain.Add("geq=r='r(X\,Y)*alpha(X\,Y)/255+" & BgR.ToString() & "*(1-alpha(X\,Y)/255)':g='g(X\,Y)*alpha(X\,Y)/255+" & BgG.ToString() & "*(1-alpha(X\,Y)/255)':b='b(X\,Y)*alpha(X\,Y)/255+" & BgB.ToString() & "*(1-alpha(X\,Y)/255)':a=255")
+        Chain.Add("geq=r='r(X\,Y)*alpha(X\,Y)/255+" & BgR.ToString() & "*(1-alpha(X\,Y)/255)':g='g(X\,Y)*alpha(X\,Y)/255+" & BgG.ToString() & "*(1-alpha(X\,Y)/255)':b='b(X\,Y)*alpha(X\,Y)/255+" & BgB.ToString() & "*(1-alpha(X\,Y)/255)':a=255:interpolation=nearest")
         Chain.Add("format=rgb24")
 
         Dim Scale = "scale=" & Tw & ":" & Th & ":flags=" & FlagsList & ":sws_dither=none"
