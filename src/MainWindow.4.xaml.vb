@@ -117,15 +117,19 @@ Partial Public Class MainWindow
         ' Relax the seed pattern: move the tightest cluster into the largest void
         For iter As Integer = 1 To 4096
             Dim cluster = findTightestCluster()
-            Dim voidPt = findLargestVoid()
-            ' When the cluster to remove is also the best void, the swap would undo itself, so the
-            ' pattern has settled; 4096 only caps the loop if it never does.
-            If cluster.Item1 = voidPt.Item1 AndAlso cluster.Item2 = voidPt.Item2 Then Exit For
-
             state.Occupied(cluster.Item1, cluster.Item2) = False
             ' Each change to Occupied is paired with a spread of the same sign so the energy grid
             ' keeps matching the dots.
             spread(cluster.Item1, cluster.Item2, -1.0)
+            ' The void is searched with the cluster dot removed. When it is that same cell, the
+            ' dot goes back and the pattern has settled; 4096 only caps the loop if it never does.
+            Dim voidPt = findLargestVoid()
+            If cluster.Item1 = voidPt.Item1 AndAlso cluster.Item2 = voidPt.Item2 Then
+                state.Occupied(cluster.Item1, cluster.Item2) = True
+                spread(cluster.Item1, cluster.Item2, 1.0)
+                Exit For
+            End If
+
             state.Occupied(voidPt.Item1, voidPt.Item2) = True
             spread(voidPt.Item1, voidPt.Item2, 1.0)
         Next
