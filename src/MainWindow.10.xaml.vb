@@ -1,19 +1,5 @@
-Imports System.Drawing.Imaging
 Imports System.IO
-Imports System.IO.Pipes
-Imports System.Net.Sockets
-Imports System.Numerics
-Imports System.Reflection.Metadata
-Imports System.Runtime.InteropServices
-Imports System.Text
 Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Interop
-Imports System.Windows.Markup
-Imports System.Windows.Media.Animation
-Imports System.Windows.Media.Effects
-Imports System.Windows.Threading
-Imports Microsoft.VisualBasic.CompilerServices
 
 Partial Public Class MainWindow
     Inherits Window

@@ -1,11 +1,6 @@
 Imports System.IO
-Imports System.Runtime.InteropServices
-Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Media.Animation
-Imports System.Windows.Threading
 Imports Microsoft.Win32
 
 Partial Public Class MainWindow

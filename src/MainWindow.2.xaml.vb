@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Globalization
-Imports System.Runtime.InteropServices.Marshal
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Windows
@@ -8,12 +7,8 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media
 Imports System.Windows.Threading
-Imports Microsoft.VisualBasic.Devices
 Imports System.IO
 Imports System.Text
-Imports System.Drawing.Text
-Imports System.Runtime.InteropServices
-Imports System.Windows.Media.Color
 
 Partial Public Class MainWindow
     Inherits Window

@@ -1,10 +1,6 @@
 Imports System.Globalization
-Imports System.IO
-Imports System.Runtime.InteropServices
 Imports System.Windows
 Imports System.Windows.Controls
-Imports System.Windows.Controls.Primitives
-Imports System.Windows.Media
 Imports System.Windows.Threading
 
 Partial Public Class MainWindow

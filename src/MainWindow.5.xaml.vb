@@ -1,16 +1,8 @@
-Imports System
-Imports System.Collections.Generic
 Imports System.Globalization
 Imports System.IO
-Imports System.Numerics
-Imports System.Runtime.Intrinsics
-Imports System.Runtime.Intrinsics.X86
 Imports System.Windows
 Imports System.Windows.Controls
-Imports System.Windows.Controls.Primitives
 Imports System.Windows.Media
-Imports System.Windows.Media.Effects
-Imports System.Windows.Threading
 
 Partial Public Class MainWindow
     Inherits Window

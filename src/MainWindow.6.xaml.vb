@@ -1,11 +1,7 @@
-Imports System.Collections.Concurrent
 Imports System.IO
-Imports System.Numerics
-Imports System.Runtime.InteropServices
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
-Imports System.Windows.Threading
 Imports Microsoft.Win32
 
 Partial Public Class MainWindow

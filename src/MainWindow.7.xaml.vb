@@ -6,7 +6,6 @@ Imports System.Globalization
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
-Imports System.Security.Cryptography
 
 Partial Public Class MainWindow
     Inherits Window

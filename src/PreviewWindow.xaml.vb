@@ -2,7 +2,6 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Media
 Imports System.Windows.Media.Imaging
-Imports System.Globalization
 Partial Public Class PreviewWindow
 #Disable Warning CA1003 ' Use generic Event Handler instances
     Public Event OrientationRequested(operation As String)
