@@ -254,11 +254,11 @@ Partial Public Class MainWindow
 
         If allZeros Then
             ' Mode 2 => entire plane is 0
-            outBytes.Add(2)
+            outBytes.Add(PLANE_ALL_ZERO)
             Return
         ElseIf allOnes Then
             ' Mode 3 => entire plane is 1
-            outBytes.Add(3)
+            outBytes.Add(PLANE_ALL_ONE)
             Return
         End If
 
@@ -281,10 +281,10 @@ Partial Public Class MainWindow
         End If
 
         If wantsRawBitmap Then
-            outBytes.Add(0)
+            outBytes.Add(PLANE_BITMAP)
             outBytes.AddRange(bitmapData)
         Else
-            outBytes.Add(1)
+            outBytes.Add(PLANE_RLE)
             outBytes.AddRange(rleData)
         End If
     End Sub

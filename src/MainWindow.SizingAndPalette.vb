@@ -395,7 +395,7 @@ Partial Public Class MainWindow
         Dim b = pixel.B - target.B
         ' Squared Oklab distance with the a/b terms weighted 4x, so hue and chroma differences
         ' outweigh lightness. For example, ΔL 0.1 and Δa 0.05 give 0.01 + 0.01 = 0.02.
-        Return l ^ 2 + 4.0 * (a ^ 2 + b ^ 2)
+        Return l ^ 2 + ClassificationChromaWeight * (a ^ 2 + b ^ 2)
     End Function
 
     Private Sub SetQuantizedTarget(bw As Byte, ry As Byte,
