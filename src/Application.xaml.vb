@@ -52,7 +52,7 @@ Partial Public Class Application
                 Dim logFile As String = Path.Combine(dir, "crash.log")
                 File.AppendAllText(logFile, report.ToString())
                 Return logFile
-            Catch ex0 As Exception
+            Catch writeError As Exception
             End Try
         Next
         ' This is reached only when both writes failed; ShowError then leaves out the "saved
@@ -80,7 +80,7 @@ Partial Public Class Application
                                       MessageBox.Show(message, "Unexpected error", MessageBoxButton.OK, MessageBoxImage.Error)
                                   End If
                               End Sub)
-        Catch ex0 As Exception
+        Catch displayError As Exception
             ' Nothing further can be done from here - just make sure the
             ' failure to warn the user does not itself throw.
         End Try

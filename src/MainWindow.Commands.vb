@@ -35,8 +35,8 @@ Partial Public Class MainWindow
                 ' A source problem only warns. The profile settings are still applied to whatever
                 ' image is loaded.
                 If sourceWarning IsNot Nothing Then
-                    Dim appliesText = If(File.Exists(FileDirectoryIn),
-                        "The profile settings will be applied to the currently loaded image:" & vbCrLf & FileDirectoryIn,
+                    Dim appliesText = If(File.Exists(FilePathIn),
+                        "The profile settings will be applied to the currently loaded image:" & vbCrLf & FilePathIn,
                         "No source image is currently loaded. The profile settings will still be loaded.")
                     ShowGlassMessage(sourceWarning & vbCrLf & sourcePath & vbCrLf & vbCrLf & appliesText,
                                      "Profile source warning", MessageBoxImage.Warning)
@@ -44,7 +44,7 @@ Partial Public Class MainWindow
             End If
 
             RestoreSettings(values)
-            If File.Exists(FileDirectoryIn) Then
+            If File.Exists(FilePathIn) Then
                 Await EnsurePreviewForRow(True)
             End If
         Catch ex As Exception
@@ -63,7 +63,7 @@ Partial Public Class MainWindow
         Try
             ' Paths are compared in full and case-insensitively, so the source is not overwritten
             ' through a relative or differently cased name.
-            If String.Equals(Path.GetFullPath(dlg.FileName), Path.GetFullPath(FileDirectoryIn),
+            If String.Equals(Path.GetFullPath(dlg.FileName), Path.GetFullPath(FilePathIn),
                              StringComparison.OrdinalIgnoreCase) Then
                 ShowGlassMessage("Choose a different filename to preserve the original source image.",
                                  "Positron Pixel Foundry", MessageBoxImage.Information)
@@ -119,8 +119,8 @@ Partial Public Class MainWindow
             Next
 
             File.WriteAllBytes(dlg.FileName, bmp)
-            FileDirectoryOut = Path.GetFullPath(dlg.FileName)
-            TextBoxOutput.Text = FileDirectoryOut
+            FilePathOut = Path.GetFullPath(dlg.FileName)
+            TextBoxOutput.Text = FilePathOut
             TextBoxOutput.ScrollToHome()
 
             If CBox_SaveSettingsWithBmp.IsChecked Then
@@ -155,7 +155,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Async Sub PreviewOrientationRequested(ByVal operation As String)
-        If _isConverting OrElse Not File.Exists(FileDirectoryIn) Then Return
+        If _isConverting OrElse Not File.Exists(FilePathIn) Then Return
         Try
             Dim newDimensions = ReadTargetDimensions()
             _orientation.Add(operation)
@@ -185,11 +185,11 @@ Partial Public Class MainWindow
         If Await EnsurePreviewForRow(True) Then
             Try
                 BuildPictureCli()
-                Dim StringB As String = BuildHexStringFromPlanes(PreviewOriginalWidth, PreviewOriginalHeight, PreviewBwPlane, PreviewRyPlane)
+                Dim hexText As String = BuildHexStringFromPlanes(PreviewOriginalWidth, PreviewOriginalHeight, PreviewBwPlane, PreviewRyPlane)
                 ' The first line is a comment carrying the size, for example "' 250x122".
-                StringB = "' " & PreviewOriginalWidth.ToString() & "x" & PreviewOriginalHeight.ToString() & ControlChars.CrLf & "Dim " & TextBoxAlias.Text & " As Flash8 =_" & ControlChars.CrLf & StringB
-                File.WriteAllText(Path.ChangeExtension(FileDirectoryOutHex, ".txt"), StringB, Encoding.ASCII)
-                TB_Output.Text = StringB
+                hexText = "' " & PreviewOriginalWidth.ToString() & "x" & PreviewOriginalHeight.ToString() & ControlChars.CrLf & "Dim " & TextBoxAlias.Text & " As Flash8 =_" & ControlChars.CrLf & hexText
+                File.WriteAllText(Path.ChangeExtension(FilePathOutHex, ".txt"), hexText, Encoding.ASCII)
+                TB_Output.Text = hexText
             Catch ex As Exception
                 ShowGlassMessage("HEX generation failed:" & vbCrLf & ex.Message, "Error", MessageBoxImage.Error)
             End Try

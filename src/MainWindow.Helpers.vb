@@ -174,7 +174,7 @@ Partial Public Class MainWindow
         ' CreateDirectory does nothing if the folder already exists.
         Directory.CreateDirectory(tempDirectory)
 
-        FileDirectoryOutHex = Path.Combine(tempDirectory, FileNameNoExtension + "_processed.bmp")
+        FilePathOutHex = Path.Combine(tempDirectory, FileNameNoExtension + "_processed.bmp")
     End Sub
 
 

@@ -12,9 +12,9 @@ Partial Public Class MainWindow
     ''' method; strength 0 or less always takes the plain threshold path.
     ''' </summary>
     Private Sub RebuildClassificationFull(epdType As String, ditherType As String, strength As Double)
-        Dim Width = PreviewOriginalWidth
-        Dim Height = PreviewOriginalHeight
-        Dim Total = Width * Height
+        Dim imageWidth = PreviewOriginalWidth
+        Dim imageHeight = PreviewOriginalHeight
+        Dim pixelCount = imageWidth * imageHeight
 
         Dim BlackWhiteThreshold = SL_BlackWhite_Threshold.Value
         Dim RedYellowThreshold = SL_Red_Yellow_Threshold.Value
@@ -22,10 +22,10 @@ Partial Public Class MainWindow
         ' The three buffers are reallocated only when the pixel count changes, but they are
         ' refilled from the working image on every call, so nothing from an earlier pass carries
         ' over.
-        If DiffR Is Nothing OrElse DiffR.Length <> Total Then
-            ReDim DiffR(Total - 1), DiffG(Total - 1), DiffB(Total - 1)
+        If DiffR Is Nothing OrElse DiffR.Length <> pixelCount Then
+            ReDim DiffR(pixelCount - 1), DiffG(pixelCount - 1), DiffB(pixelCount - 1)
         End If
-        For i = 0 To Total - 1
+        For i = 0 To pixelCount - 1
             DiffR(i) = WorkR(i)
             DiffG(i) = WorkG(i)
             DiffB(i) = WorkB(i)
@@ -42,8 +42,8 @@ Partial Public Class MainWindow
         ' The undithered classification is built only for colour panels, when a single plane is
         ' dithered and dithering is active; in every other case both arrays stay Nothing.
         If epdType <> "BW" AndAlso _activeDitherPlanes <> "Both planes" AndAlso strength > 0 Then
-            ReDim _baseBw(Total - 1), _baseRy(Total - 1)
-            For i = 0 To Total - 1
+            ReDim _baseBw(pixelCount - 1), _baseRy(pixelCount - 1)
+            For i = 0 To pixelCount - 1
                 Dim br As Integer, bg As Integer, bb As Integer
                 QuantizePixelCore(WorkR(i), WorkG(i), WorkB(i), epdType, BlackWhiteThreshold, RedYellowThreshold, _baseBw(i), _baseRy(i), br, bg, bb)
             Next
@@ -53,35 +53,35 @@ Partial Public Class MainWindow
         If strength <= 0 Then ditherType = "N/A"
         Select Case ditherType
             Case "N/A"
-                For x = 0 To Total - 1
-                    Dim Pbw As Byte, Pby As Byte
-                    Dim Pbr As Integer, Pbg As Integer, Pbb As Integer
-                    QuantizePixel(CInt(DiffR(x)), CInt(DiffG(x)), CInt(DiffB(x)), epdType, BlackWhiteThreshold, RedYellowThreshold, Pbw, Pby, Pbr, Pbg, Pbb, x)
-                    PreviewBwPlane(x) = Pbw
-                    PreviewRyPlane(x) = Pby
-                    PreviewRyMask(x) = (Pby = 1)
+                For pixelIdx = 0 To pixelCount - 1
+                    Dim outB As Byte, outR As Byte
+                    Dim quantR As Integer, quantG As Integer, quantB As Integer
+                    QuantizePixel(CInt(DiffR(pixelIdx)), CInt(DiffG(pixelIdx)), CInt(DiffB(pixelIdx)), epdType, BlackWhiteThreshold, RedYellowThreshold, outB, outR, quantR, quantG, quantB, pixelIdx)
+                    PreviewBwPlane(pixelIdx) = outB
+                    PreviewRyPlane(pixelIdx) = outR
+                    PreviewRyMask(pixelIdx) = (outR = 1)
                 Next
             Case "Bayer"
-                RunOrderedDither(GetBayerMatrix(), 8, Total, Width, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunOrderedDither(GetBayerMatrix(), 8, pixelCount, imageWidth, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case "Blue noise"
-                RunOrderedDither(GetBlueNoiseMatrix(), 8, Total, Width, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunOrderedDither(GetBlueNoiseMatrix(), 8, pixelCount, imageWidth, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case "Void-and-Cluster"
                 ' This matrix is 32 wide; the other ordered matrices are 8 wide.
-                RunOrderedDither(GetVoidClusterMatrix(), 32, Total, Width, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunOrderedDither(GetVoidClusterMatrix(), 32, pixelCount, imageWidth, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case "Halftone"
-                RunOrderedDither(GetHalftoneMatrix(), 8, Total, Width, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunOrderedDither(GetHalftoneMatrix(), 8, pixelCount, imageWidth, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case "Random"
-                RunRandomDither(Total, Width, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunRandomDither(pixelCount, imageWidth, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case "Riemersma"
-                RunRiemersmaDither(Width, Height, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunRiemersmaDither(imageWidth, imageHeight, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case "Ostromoukhov"
-                RunOstromoukhovDither(Width, Height, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunOstromoukhovDither(imageWidth, imageHeight, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case "Dot Diffusion"
-                RunDotDiffusionDither(Width, Height, Total, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunDotDiffusionDither(imageWidth, imageHeight, pixelCount, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case "Direct Binary Search"
-                RunDirectBinarySearchDither(Width, Height, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunDirectBinarySearchDither(imageWidth, imageHeight, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
             Case Else
-                RunErrorDiffusionDither(ditherType, Width, Height, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
+                RunErrorDiffusionDither(ditherType, imageWidth, imageHeight, epdType, BlackWhiteThreshold, RedYellowThreshold, strength)
         End Select
     End Sub
 
@@ -251,9 +251,9 @@ Partial Public Class MainWindow
                 _afterWindow = CurrentPreviewWindow
             End If
 
-            Dim Name = If(String.IsNullOrEmpty(PreviewSourceFileName),
+            Dim sourceName = If(String.IsNullOrEmpty(PreviewSourceFileName),
                           "Preview", Path.GetFileName(PreviewSourceFileName))
-            CurrentPreviewWindow.SetBaseTitle(Name & " (" & PreviewOriginalWidth.ToString() & "x" & PreviewOriginalHeight.ToString() & ")")
+            CurrentPreviewWindow.SetBaseTitle(sourceName & " (" & PreviewOriginalWidth.ToString() & "x" & PreviewOriginalHeight.ToString() & ")")
         End If
 
         If _compressionRevision <> _planesRevision Then
@@ -420,7 +420,7 @@ Partial Public Class MainWindow
     ''' frame.
     ''' </summary>
     Private Sub BuildPreviewCli(outputPath As String)
-        Dim Dimensions = GetDimensions(FileDirectoryIn)
+        Dim Dimensions = GetDimensions(FilePathIn)
         ' A 90 degree turn swaps the axes, so sizes are compared in output orientation.
         Dim SourceWidth = If(OrientationSwapsAxes(), Dimensions.Item2, Dimensions.Item1)
         Dim SourceHeight = If(OrientationSwapsAxes(), Dimensions.Item1, Dimensions.Item2)
@@ -488,7 +488,7 @@ Partial Public Class MainWindow
             Vf = "sws_flags=" & FlagsList & ":sws_dither=none;" & Vf
         End If
 
-        Cli = "-y -v error -filter_threads 1 -i """ & FileDirectoryIn & """ -vf """ & Vf & """ -pix_fmt rgb565le -frames:v 1 -sws_dither none -update 1 -f image2 """ & outputPath & """"
+        Cli = "-y -v error -filter_threads 1 -i """ & FilePathIn & """ -vf """ & Vf & """ -pix_fmt rgb565le -frames:v 1 -sws_dither none -update 1 -f image2 """ & outputPath & """"
     End Sub
 
     ''' <summary>

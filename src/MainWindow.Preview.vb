@@ -59,7 +59,7 @@ Partial Public Class MainWindow
         Await _previewGate.WaitAsync()
         Dim tmpPath As String = Nothing
         Try
-            If Not File.Exists(FileDirectoryIn) Then
+            If Not File.Exists(FilePathIn) Then
                 Throw New IOException("Load an existing source image first.")
             End If
 
@@ -72,7 +72,7 @@ Partial Public Class MainWindow
 
             ' Skip the FFmpeg roundtrip if we already have a valid preview of
             ' the current source.
-            Dim digest As String = FileDigest(FileDirectoryIn)
+            Dim digest As String = FileDigest(FilePathIn)
             ' The cached preview is reused only when geometry is clean, the preview is valid,
             ' pixels are loaded and the file digest matches the last converted one. Otherwise
             ' FFmpeg runs again.
@@ -99,7 +99,7 @@ Partial Public Class MainWindow
                 End If
                 ' The digest taken before the conversion is compared again, so pixels from a
                 ' source that was edited meanwhile are never cached.
-                If Not digest = FileDigest(FileDirectoryIn) Then
+                If Not digest = FileDigest(FilePathIn) Then
                     Throw New IOException("The source image changed during conversion. Please try Preview again.")
                 End If
 
@@ -111,7 +111,7 @@ Partial Public Class MainWindow
                 SetDimensions(PreviewOriginalWidth, PreviewOriginalHeight)
                 _geometryDirty = False
                 PreviewIsValid = True
-                PreviewSourceFileName = FileDirectoryIn
+                PreviewSourceFileName = FilePathIn
             End If
 
             ' Only one preview window exists. Its Closed handler clears the references, so a later

@@ -45,9 +45,9 @@ Partial Public Class MainWindow
         Next
 
         If includeSource Then
-            values.Add("SourcePath=" & Path.GetFullPath(FileDirectoryIn))
+            values.Add("SourcePath=" & Path.GetFullPath(FilePathIn))
             ' Uses the cached digest and hashes the file only when none is cached.
-            values.Add("SourceSHA256=" & If(String.IsNullOrEmpty(_sourceDigest), FileDigest(FileDirectoryIn), _sourceDigest))
+            values.Add("SourceSHA256=" & If(String.IsNullOrEmpty(_sourceDigest), FileDigest(FilePathIn), _sourceDigest))
         End If
 
         Return values
@@ -263,16 +263,16 @@ Partial Public Class MainWindow
         _changingSettings = True
 
         Try
-            FileDirectoryIn = Path.GetFullPath(sourcePath)
-            FileAddress = Path.GetDirectoryName(FileDirectoryIn)
+            FilePathIn = Path.GetFullPath(sourcePath)
+            FileAddress = Path.GetDirectoryName(FilePathIn)
             FileNameIn = Path.GetFileName(sourcePath)
             FileNameNoExtension = Path.GetFileNameWithoutExtension(sourcePath)
             ' For example, "cat.png" gives "cat_processed.bmp" in the same folder.
             FileNameOut = FileNameNoExtension & "_processed.bmp"
-            FileDirectoryOut = Path.Combine(FileAddress, FileNameOut)
+            FilePathOut = Path.Combine(FileAddress, FileNameOut)
 
-            TextBoxInput.Text = FileDirectoryIn
-            TextBoxOutput.Text = FileDirectoryOut
+            TextBoxInput.Text = FilePathIn
+            TextBoxOutput.Text = FilePathOut
 
             TextBoxInput.ScrollToHome()
             TextBoxOutput.ScrollToHome()

@@ -171,7 +171,7 @@ Partial Public Class MainWindow
         ' Without a loaded image and path only the dirty state is kept.
         _resizeTimer.Stop()
 
-        If PreviewOriginalPixels IsNot Nothing AndAlso Not String.IsNullOrEmpty(FileDirectoryIn) Then _resizeTimer.Start()
+        If PreviewOriginalPixels IsNot Nothing AndAlso Not String.IsNullOrEmpty(FilePathIn) Then _resizeTimer.Start()
     End Sub
 
     Private Sub TargetDimensionChanged(sender As Object, e As TextChangedEventArgs) _
@@ -261,11 +261,11 @@ Partial Public Class MainWindow
 
         If Not _ready OrElse _changingSettings OrElse _suppressPipelineRebuild Then Return
 
-        If Choice(CB_SizingMode) = "Original size" AndAlso File.Exists(FileDirectoryIn) Then
+        If Choice(CB_SizingMode) = "Original size" AndAlso File.Exists(FilePathIn) Then
 
             Try
 
-                Dim sourceSize = GetDimensions(FileDirectoryIn)
+                Dim sourceSize = GetDimensions(FilePathIn)
                 ' After a quarter turn or transpose, the source width becomes the target height.
                 Dim swapped = OrientationSwapsAxes()
 
@@ -319,9 +319,9 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub ApplyLightRange(shadowsM As Boolean)
+    Private Sub ApplyLightRange(forShadows As Boolean)
 
-        Dim strength As Double = If(shadowsM, SL_Shadows.Value, SL_Highlights.Value) / 50.0
+        Dim strength As Double = If(forShadows, SL_Shadows.Value, SL_Highlights.Value) / 50.0
 
         If strength = 0 Then Return
 
@@ -333,7 +333,7 @@ Partial Public Class MainWindow
             Dim lightness = (0.2126 * WorkR(i) + 0.7152 * WorkG(i) +
                             0.0722 * WorkB(i)) / 255.0
 
-            Dim weight As Double = If(shadowsM, (1 - lightness) ^ 2, lightness ^ 2)
+            Dim weight As Double = If(forShadows, (1 - lightness) ^ 2, lightness ^ 2)
             Dim lift = strength * 100 * weight
             WorkR(i) = ClampByte(CInt(WorkR(i) + lift))
             WorkG(i) = ClampByte(CInt(WorkG(i) + lift))
@@ -593,9 +593,8 @@ Partial Public Class MainWindow
     Private Sub EditPanelProfile(sender As Object, e As RoutedEventArgs) _
         Handles Bt_EditPanelProfile.Click
 
-        ' Within this method, Colors is this local array, not System.Windows.Media.Colors. The
-        ' dialog edits this copy, and the fields change only on Apply.
-        Dim Colors = New Color() {_customBlack, _customWhite, _customAccent}
+        ' The dialog edits this copy, and the fields change only on Apply.
+        Dim panelColors = New Color() {_customBlack, _customWhite, _customAccent}
 
         Dim Labels = New String() {"Black", "White", "Accent"}
 
@@ -619,18 +618,18 @@ Partial Public Class MainWindow
         For i = 0 To 2
             ' Copied so that each click handler keeps its own slot.
             Dim Index = i
-            Dim SwatchButton As New Button With {.Content = Labels(Index) & "  " & ColorHex(Colors(Index)),
+            Dim SwatchButton As New Button With {.Content = Labels(Index) & "  " & ColorHex(panelColors(Index)),
                 .Height = 28, .Margin = New Thickness(0, 5, 0, 0),
                 .Style = CType(FindResource("btnGlass"), Style)}
 
             AddHandler SwatchButton.Click, Sub()
 
-                                               Dim selected = Colors(Index)
+                                               Dim selected = panelColors(Index)
 
                                                Dim picker As New PwrColorPicker.ColorPickerWindow(selected) With {.Owner = Dialog}
 
                                                If picker.ShowDialog() = True Then
-                                                   Colors(Index) = picker.ColorResult
+                                                   panelColors(Index) = picker.ColorResult
                                                    SwatchButton.Content = Labels(Index) & "  " & ColorHex(picker.ColorResult)
                                                End If
                                            End Sub
@@ -645,9 +644,9 @@ Partial Public Class MainWindow
         Dialog.Content = layout
 
         If Dialog.ShowDialog() = True Then
-            _customBlack = Colors(0)
-            _customWhite = Colors(1)
-            _customAccent = Colors(2)
+            _customBlack = panelColors(0)
+            _customWhite = panelColors(1)
+            _customAccent = panelColors(2)
             ConfigurePalette()
             FullPipelineRebuild()
         End If

@@ -5,7 +5,7 @@ Imports System.Windows.Input
 Partial Public Class MainWindow
     Inherits Window
 
-    Partial Friend NotInheritable Class GlassMessageContext
+    Friend NotInheritable Class GlassMessageContext
 
         ''' <summary>
         ''' Must be assigned before any handler runs; handlers use Host and CloseButton without
@@ -22,19 +22,19 @@ Partial Public Class MainWindow
 
         End Sub
 
-        Friend Sub OnCloseClicked2(a0 As Object, a1 As RoutedEventArgs)
+        Friend Sub OnCloseClicked(sender As Object, e As RoutedEventArgs)
 
-            CloseWindow2()
+            CloseWindow()
 
         End Sub
 
-        Friend Sub CloseWindow2()
+        Friend Sub CloseWindow()
 
             Host.Close()
 
         End Sub
 
-        Friend Sub OnLoaded(a0 As Object, a1 As EventArgs)
+        Friend Sub OnLoaded(sender As Object, e As EventArgs)
 
             SetInitialFocus()
 

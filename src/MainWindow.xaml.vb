@@ -11,9 +11,9 @@ Partial Public Class MainWindow
     Private FileNameNoExtension As String
     Private FileNameIn As String
     Private FileNameOut As String
-    Private FileDirectoryIn As String
-    Private FileDirectoryOut As String
-    Private FileDirectoryOutHex As String
+    Private FilePathIn As String
+    Private FilePathOut As String
+    Private FilePathOutHex As String
     Private Cli As String
     Private ffmpegpath As String
     Private _isConverting As Boolean = False
