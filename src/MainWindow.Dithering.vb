@@ -1,7 +1,7 @@
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-#Region "Context Switching"
+#Region "Void-and-Cluster State"
     ' Void-and-cluster working state: the dots placed so far and the energy their kernel spreads
     ' over the tile, which repeats on both axes.
     Private Class DitherState
@@ -20,12 +20,12 @@ Partial Public Class MainWindow
         End Sub
 
         ' The tightest cluster: the occupied cell with the highest energy.
-        Public Function FindMaxOccupied() As Tuple(Of Integer, Integer)
+        Public Function FindTightestCluster() As Tuple(Of Integer, Integer)
             Return FindExtreme(True)
         End Function
 
         ' The largest void: the free cell with the lowest energy.
-        Public Function FindMinFree() As Tuple(Of Integer, Integer)
+        Public Function FindLargestVoid() As Tuple(Of Integer, Integer)
             Return FindExtreme(False)
         End Function
 
@@ -84,10 +84,6 @@ Partial Public Class MainWindow
         state.ErrorGrid = New Double(31, 31) {}
         state.Occupied = New Boolean(31, 31) {}
 
-        Dim spread As Action(Of Integer, Integer, Double) = AddressOf state.SpreadError
-        Dim findTightestCluster As Func(Of Tuple(Of Integer, Integer)) = AddressOf state.FindMaxOccupied
-        Dim findLargestVoid As Func(Of Tuple(Of Integer, Integer)) = AddressOf state.FindMinFree
-
         ' The fixed seed and the cache make the matrix identical on every run.
         Dim rng As New Random(20260915)
         ' 102 is 10% of 1024, rounded down.
@@ -111,27 +107,27 @@ Partial Public Class MainWindow
             Dim sx As Integer = indices(i) Mod 32
             Dim sy As Integer = indices(i) \ 32
             state.Occupied(sx, sy) = True
-            spread(sx, sy, 1.0)
+            state.SpreadError(sx, sy, 1.0)
         Next
 
         ' Relax the seed pattern: move the tightest cluster into the largest void
         For iter As Integer = 1 To 4096
-            Dim cluster = findTightestCluster()
+            Dim cluster = state.FindTightestCluster()
             state.Occupied(cluster.Item1, cluster.Item2) = False
             ' Each change to Occupied is paired with a spread of the same sign so the energy grid
             ' keeps matching the dots.
-            spread(cluster.Item1, cluster.Item2, -1.0)
+            state.SpreadError(cluster.Item1, cluster.Item2, -1.0)
             ' The void is searched with the cluster dot removed. When it is that same cell, the
             ' dot goes back and the pattern has settled; 4096 only caps the loop if it never does.
-            Dim voidPt = findLargestVoid()
+            Dim voidPt = state.FindLargestVoid()
             If cluster.Item1 = voidPt.Item1 AndAlso cluster.Item2 = voidPt.Item2 Then
                 state.Occupied(cluster.Item1, cluster.Item2) = True
-                spread(cluster.Item1, cluster.Item2, 1.0)
+                state.SpreadError(cluster.Item1, cluster.Item2, 1.0)
                 Exit For
             End If
 
             state.Occupied(voidPt.Item1, voidPt.Item2) = True
-            spread(voidPt.Item1, voidPt.Item2, 1.0)
+            state.SpreadError(voidPt.Item1, voidPt.Item2, 1.0)
         Next
 
         Dim result As Integer(,) = New Integer(31, 31) {}
@@ -145,10 +141,10 @@ Partial Public Class MainWindow
         ' Seeds get ranks 1023 down to 922; the fill phase below gives the other 922 cells 0 to
         ' 921, so each rank 0..1023 is used exactly once.
         For i As Integer = 1 To seedCount
-            Dim pt = findTightestCluster()
+            Dim pt = state.FindTightestCluster()
             result(pt.Item1, pt.Item2) = rankDown
             state.Occupied(pt.Item1, pt.Item2) = False
-            spread(pt.Item1, pt.Item2, -1.0)
+            state.SpreadError(pt.Item1, pt.Item2, -1.0)
             rankDown -= 1
         Next
         state.Occupied = seedPattern
@@ -157,10 +153,10 @@ Partial Public Class MainWindow
         ' Rank the remaining entries from the bottom up by filling the largest voids
         Dim rankUp As Integer = 0
         For i As Integer = 1 To 1024 - seedCount
-            Dim pt = findLargestVoid()
+            Dim pt = state.FindLargestVoid()
             result(pt.Item1, pt.Item2) = rankUp
             state.Occupied(pt.Item1, pt.Item2) = True
-            spread(pt.Item1, pt.Item2, 1.0)
+            state.SpreadError(pt.Item1, pt.Item2, 1.0)
             rankUp += 1
         Next
 
@@ -555,7 +551,7 @@ Partial Public Class MainWindow
     End Sub
 #End Region
 
-#Region "Direct Binary Serach Methods"
+#Region "Direct Binary Search Methods"
     ' ===============================================================================
     '  DIRECT BINARY SEARCH (Pragmatic Local Minimum Weighted Squared Error)
     '  Quantizes the in-bounds 3x3 neighborhood mean of each pixel and diffuses
