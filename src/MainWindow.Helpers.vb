@@ -26,9 +26,6 @@ Partial Public Class MainWindow
             End
         End If
 
-        ' Initialize the component
-        InitializeComponent()
-
         ' Force US culture for parsing
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
 
