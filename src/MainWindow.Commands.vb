@@ -114,7 +114,7 @@ Partial Public Class MainWindow
                     Dim fillValue = If(PreviewBwPlane(planeIndex) = 0,
                                        blackColor,
                                        If(PreviewRyPlane(planeIndex) = 1, redColor, whiteColor))
-                    BitConverter.GetBytes(CUShort(fillValue)).CopyTo(bmp, rowOffset + x * 2)
+                    BitConverter.GetBytes(fillValue).CopyTo(bmp, rowOffset + x * 2)
                 Next
             Next
 

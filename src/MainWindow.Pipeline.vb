@@ -387,15 +387,11 @@ Partial Public Class MainWindow
             _compressionRevision = _planesRevision
         End If
 
-        Dim AutoTotal = _autoBytes
-        Dim BmpTotal = _bitmapBytes
-        Dim RleTotal = _rleBytes
+        Lbl_AutoHexBytes.Content = _autoBytes.ToString()
+        Lbl_BitmapHexBytes.Content = _bitmapBytes.ToString()
+        Lbl_RleHexBytes.Content = _rleBytes.ToString()
 
-        Lbl_AutoHexBytes.Content = AutoTotal.ToString()
-        Lbl_BitmapHexBytes.Content = BmpTotal.ToString()
-        Lbl_RleHexBytes.Content = RleTotal.ToString()
-
-        Dim Selected = If(RB_Bitmap.IsChecked = True, BmpTotal, If(RB_RLE.IsChecked = True, RleTotal, AutoTotal))
+        Dim Selected = If(RB_Bitmap.IsChecked = True, _bitmapBytes, If(RB_RLE.IsChecked = True, _rleBytes, _autoBytes))
 
         Dim Pct = 0
         If Pixels > 0 Then

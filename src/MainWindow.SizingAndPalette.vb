@@ -139,7 +139,7 @@ Partial Public Class MainWindow
             TextBoxWidth.Text = targetWidth.ToString(Globalization.CultureInfo.InvariantCulture)
             TextBoxHeight.Text = targetHeight.ToString(Globalization.CultureInfo.InvariantCulture)
             ' Math.Max guards against a zero height. The ratio feeds the aspect lock.
-            _lockedRatio = CDbl(targetWidth) / Math.Max(1, targetHeight)
+            _lockedRatio = targetWidth / Math.Max(1, targetHeight)
 
         Finally
             _changingSettings = restore
@@ -228,7 +228,7 @@ Partial Public Class MainWindow
             Dim target = ReadTargetDimensions()
             ' The ratio is captured once when the box is checked. Invalid dimensions uncheck it
             ' again.
-            _lockedRatio = CDbl(target.Item1) / target.Item2
+            _lockedRatio = target.Item1 / target.Item2
 
         Catch ex As ArgumentException
             CBox_LockAspectRatio.IsChecked = False

@@ -59,8 +59,8 @@ Partial Public Class PreviewWindow
         Bt_ToggleSplit.IsEnabled = showComparison
         Bt_ToggleSplit.Content = If(_stackComparison, "One row", "One column")
 
-        Call Grid.SetColumn(Panel_Before, 0)
-        Call Grid.SetRow(Panel_Before, 0) ' Panel Before always goes into column 0, row 0
+        Grid.SetColumn(Panel_Before, 0)
+        Grid.SetRow(Panel_Before, 0) ' Panel Before always goes into column 0, row 0
 
         If showComparison AndAlso _stackComparison Then
             ' STACKED layout:
